@@ -49,6 +49,9 @@ Partial Public Class TemplateListBox
 
         mImgPlus = Ressources.ObtenirBitmap("Plus.bmp")
         mImgMoins = Ressources.ObtenirBitmap("Moins.bmp")
+
+        ' Until TemplateItemName is set, the plain TemplateItem serves the mouse and key handlers.
+        GetUserControlItem()
     End Sub
 #End Region
 
@@ -230,8 +233,6 @@ Partial Public Class TemplateListBox
             Throw New System.ArgumentOutOfRangeException("Index", "The Index value: " & Index.ToString & " is out of range.")
         End If
 
-        ' Throws ArgumentOutOfRangeException when no row is selected and this is reached with
-        ' index -1 from the keyboard or mouse handlers.
         If (GetItemExpandable(Index) = True) AndAlso (GetItemExpanded(Index) <> IsExpanded) Then
             If mItemExpanded = True Then
                 If IsExpanded = True Then
@@ -260,7 +261,7 @@ Partial Public Class TemplateListBox
             End If
 
             ' Raised even when Refresh is False, once for every row that changed.
-            RaiseEvent ItemHeightChanged(Me, New ItemHeightChangedEventArgs(Index, IsExpanded))
+            RaiseEvent ItemHeightChanged(Me, New ItemHeightChangedEventArgs(Index, Not IsExpanded))
         End If
     End Sub
 
@@ -579,8 +580,7 @@ Partial Public Class TemplateListBox
 
     ''' <summary>
     ''' Calls the control's protected OnPaint through reflection into an off-screen bitmap, then
-    ''' copies it unscaled to TargetRect. TargetRect needs a positive width and height, or the
-    ''' Bitmap constructor throws.
+    ''' copies it unscaled to TargetRect. A TargetRect with no width or height paints nothing.
     ''' </summary>
     Private Shared Sub PaintControl(ByVal Ctrl As Control, ByVal TargetGraphics As Graphics, ByVal TargetRect As Rectangle)
         Dim Flags As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or _
@@ -588,6 +588,8 @@ Partial Public Class TemplateListBox
         Dim Graph As Graphics
         Dim Image As Image
         Dim Info As MethodInfo
+
+        If TargetRect.Width <= 0 OrElse TargetRect.Height <= 0 Then Exit Sub
 
         Dim Type As Type = Ctrl.GetType
 
@@ -848,7 +850,7 @@ Partial Public Class TemplateListBox
     ''' <summary>
     ''' A pressed look is shown by switching a Button to Flat and repainting it straight onto the
     ''' list box. ControlButtonUpCheck switches it back to Standard. Hit tests use the selected row,
-    ''' include the right and bottom edges, and only stop at enabled controls.
+    ''' include the right and bottom edges, and only stop at visible and enabled controls.
     ''' </summary>
     Protected Sub ControlButtonDownCheck(ByVal rootctl As Control, ByVal e As MouseEventArgs)
         Dim r As Rectangle
@@ -864,7 +866,7 @@ Partial Public Class TemplateListBox
             For Each ch In rootctl.Controls
                 If e.X >= r.X + ch.Bounds.X AndAlso e.X <= r.X + ch.Bounds.X + ch.Bounds.Width AndAlso e.Y >= r.Y + ch.Bounds.Y AndAlso e.Y <= r.Y + ch.Bounds.Y + ch.Bounds.Height Then
 
-                    If GetControlEnabled(SelectedIndex, ch.Name) Then
+                    If GetControlVisible(SelectedIndex, ch.Name) AndAlso GetControlEnabled(SelectedIndex, ch.Name) Then
 
                         If TypeOf ch Is Button Then
 
@@ -890,7 +892,7 @@ Partial Public Class TemplateListBox
 #End Region
 
     Protected Overrides Sub OnMouseDown(ByVal e As System.Windows.Forms.MouseEventArgs)
-        If Items.Count > 0 Then
+        If Items.Count > 0 AndAlso SelectedIndex <> -1 Then
             If e.Button = Windows.Forms.MouseButtons.Left Then
 
                 ' is a button control pressed ?
@@ -953,7 +955,7 @@ Partial Public Class TemplateListBox
 #End Region
 
     Protected Overrides Sub OnMouseUp(ByVal e As MouseEventArgs)
-        If Items.Count > 0 Then
+        If Items.Count > 0 AndAlso SelectedIndex <> -1 Then
             If e.Button = Windows.Forms.MouseButtons.Left Then
                 ' is a button control pressed ?
                 ControlButtonUpCheck(mTemplItem, e)
@@ -1055,6 +1057,11 @@ Partial Public Class TemplateListBox
     End Sub
 
     Protected Overrides Function ProcessCmdKey(ByRef msg As System.Windows.Forms.Message, ByVal keyData As System.Windows.Forms.Keys) As Boolean
+
+        ' With no row selected, the keys that act on the selected row go to the base class.
+        If SelectedIndex = -1 AndAlso (keyData = Keys.Left OrElse keyData = Keys.Right OrElse keyData = Keys.Tab OrElse keyData = (Keys.Tab Or Keys.Shift)) Then
+            Return MyBase.ProcessCmdKey(msg, keyData)
+        End If
 
         Select Case keyData
             ' Left and Right act on the selected row. With Shift they act on all rows.
