@@ -69,6 +69,16 @@ Public Class Fixture
     End Function
 
     ''' <summary>
+    ''' Records what the shared template holds as each row is painted.
+    ''' </summary>
+    Public Function Painted(ByVal What As Func(Of RowTemplate, String)) As Dictionary(Of Integer, String)
+        Dim Seen As New Dictionary(Of Integer, String)
+        AddHandler List.DrawItem, Sub(s, e) Seen(e.Index) = What(Template)
+        Snapshot()
+        Return Seen
+    End Function
+
+    ''' <summary>
     ''' What the list shows on screen.
     ''' </summary>
     Public Function Snapshot() As Bitmap

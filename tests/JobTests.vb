@@ -3,19 +3,9 @@
 ''' </summary>
 Public Class JobTests
 
-    ''' <summary>
-    ''' Records what the shared template holds as each row is painted.
-    ''' </summary>
-    Private Shared Function Painted(ByVal f As Fixture, ByVal What As Func(Of RowTemplate, String)) As Dictionary(Of Integer, String)
-        Dim Seen As New Dictionary(Of Integer, String)
-        AddHandler f.List.DrawItem, Sub(s, e) Seen(e.Index) = What(f.Template)
-        f.Snapshot()
-        Return Seen
-    End Function
-
     <Fact> Public Sub Job01_AutomaticBindingFillsTheTemplateFromEachRow()
         Using f As New Fixture
-            Dim Seen = Painted(f, Function(t) t.lblName.Text & " " & t.lnkMail.Text)
+            Dim Seen = f.Painted(Function(t) t.lblName.Text & " " & t.lnkMail.Text)
             Assert.Equal("Name1 mail1@example.org", Seen(1))
             Assert.Equal("Name2 mail2@example.org", Seen(2))
             Assert.Empty(RowTemplate.Log)
@@ -195,7 +185,7 @@ Public Class JobTests
             Assert.Equal({True, True, False}, {f.List.GetControlEnabled(0, "btnCall"), f.List.GetControlEnabled(1, "btnCall"), f.List.GetControlEnabled(2, "btnCall")})
 
             f.List.ExpandAll()
-            Dim Enabled = Painted(f, Function(t) t.btnCall.Enabled.ToString)
+            Dim Enabled = f.Painted(Function(t) t.btnCall.Enabled.ToString)
             Assert.Equal({"True", "True", "False"}, {Enabled(0), Enabled(1), Enabled(2)})
             Dim b As Bitmap = f.Snapshot()
             Dim Shown As Point = f.At(0, 240, 53), Hidden As Point = f.At(1, 240, 53)

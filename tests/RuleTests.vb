@@ -47,10 +47,8 @@ Public Class RuleTests
     <Fact> Public Sub AControlWithNoWidthIsNotPainted()
         Using f As New Fixture
             f.Template.lblName.Width = 0
-            Dim Seen As New List(Of Integer)
-            AddHandler f.List.DrawItem, Sub(s, e) Seen.Add(e.Index)
-            f.Snapshot()
-            Assert.Equal({0, 1, 2}, Seen.Distinct.OrderBy(Function(i) i))
+            Dim Seen = f.Painted(Function(t) t.lnkMail.Text)
+            Assert.Equal({"mail0@example.org", "mail1@example.org", "mail2@example.org"}, {Seen(0), Seen(1), Seen(2)})
         End Using
     End Sub
 
