@@ -26,8 +26,8 @@ Public Class ContactForm
         ' ShowAlways, so the tip shows also where no window manager makes the form active.
         lstContacts.TooltipCtrl = New ToolTip With {.ShowAlways = True}
         For Each Contact As DataRowView In Contacts.DefaultView
-            ' The second argument is the expanded state.
-            lstContacts.Items.Add(Contact, Contact.Item("Name").ToString = "Ann Archer")
+            ' The second argument is the collapsed state.
+            lstContacts.Items.Add(Contact, Contact.Item("Name").ToString <> "Ann Archer")
         Next
 
         lstContacts.SetControlStaticTooltipText("btnCall", "Call this contact")

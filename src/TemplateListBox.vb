@@ -312,7 +312,7 @@ Partial Public Class TemplateListBox
 
     ''' <summary>
     ''' Static tooltips use the key suffix "-1", which a row key never produces, because row setters
-    ''' reject negative indexes. Throws if no static text was set for the control.
+    ''' reject negative indexes. Returns Nothing if no static text was set for the control.
     ''' </summary>
     Public Function GetControlStaticTooltipText(ByVal ControlName As String) As String
         Dim TooltipKey As String
@@ -320,7 +320,7 @@ Partial Public Class TemplateListBox
         'tooltip key for this control, for all ListBox lines
         TooltipKey = ControlName & "-1"
 
-        Return mTooltipTextList.Item(TooltipKey).ToString
+        Return CType(mTooltipTextList.Item(TooltipKey), String)
     End Function
 
     Public Sub SetControlStaticTooltipText(ByVal ControlName As String, ByVal TooltipText As String)
@@ -338,7 +338,7 @@ Partial Public Class TemplateListBox
     End Sub
 
     ''' <summary>
-    ''' Throws if no text was set for this control and row, because the missing entry is Nothing.
+    ''' Returns Nothing if no text was set for this control and row.
     ''' </summary>
     Public Function GetControlTooltipText(ByVal ListItemIndex As Integer, ByVal ControlName As String) As String
         Dim TooltipKey As String
@@ -346,7 +346,7 @@ Partial Public Class TemplateListBox
         'check if this combination of index and controlname exists in our hashtable
         TooltipKey = ControlName & ListItemIndex.ToString
 
-        Return mTooltipTextList.Item(TooltipKey).ToString
+        Return CType(mTooltipTextList.Item(TooltipKey), String)
     End Function
 
     Public Sub SetControlTooltipText(ByVal ListItemIndex As Integer, ByVal ControlName As String, ByVal TooltipText As String)
@@ -1174,7 +1174,7 @@ Partial Public Class TemplateListBox
 
 #Region "Items"
     ''' <summary>
-    ''' Returns the typed collection made by CreateItemCollection, so Add with an expanded state is
+    ''' Returns the typed collection made by CreateItemCollection, so Add with a collapsed state is
     ''' available.
     ''' </summary>
     Public Shadows ReadOnly Property Items() As ObjectCollection
@@ -1196,13 +1196,13 @@ Partial Public Class TemplateListBox
 
 
         ''' <summary>
-        ''' The second argument is passed as the expanded state, so True expands the new row if it
-        ''' is expandable.
+        ''' The second argument is the collapsed state, so False expands the new row if it is
+        ''' expandable.
         ''' </summary>
         Public Overloads Function Add(ByVal item As Object, ByVal IsCollapsed As Boolean) As Integer
             Dim Index As Integer = MyBase.Add(item)
 
-            owner.SetItemExpanded(Index, IsCollapsed)
+            owner.SetItemExpanded(Index, Not IsCollapsed)
 
             Return Index
         End Function

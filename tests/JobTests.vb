@@ -54,8 +54,8 @@ Public Class JobTests
 
             f.List.Items.Add(f.Table.DefaultView(0), True)
             f.List.Items.Add(f.Table.DefaultView(1), False)
-            Assert.True(f.List.GetItemExpanded(3))
-            Assert.False(f.List.GetItemExpanded(4))
+            Assert.False(f.List.GetItemExpanded(3))
+            Assert.True(f.List.GetItemExpanded(4))
 
             ' The icon sits at the top-left corner of expandable rows only.
             f.List.SetItemExpandable(2, False)
@@ -164,8 +164,8 @@ Public Class JobTests
             f.List.SetControlTooltipText(1, "btnCall", "Call Name1")
             Assert.Equal("Call", f.List.GetControlStaticTooltipText("btnCall"))
             Assert.Equal("Call Name1", f.List.GetControlTooltipText(1, "btnCall"))
-            Assert.Throws(Of NullReferenceException)(Function() f.List.GetControlTooltipText(0, "btnCall"))
-            Assert.Throws(Of NullReferenceException)(Function() f.List.GetControlStaticTooltipText("lnkMail"))
+            Assert.Null(f.List.GetControlTooltipText(0, "btnCall"))
+            Assert.Null(f.List.GetControlStaticTooltipText("lnkMail"))
 
             f.List.ExpandAll()
             f.Mouse("OnMouseMove", f.At(1, 210, 35), MouseButtons.None)
