@@ -130,7 +130,7 @@ Public Class TemplateItem
         e.Graphics.DrawImage(mImgMoins, 0, 0)
         Dim FromPoint As New Point(0, mHeadingHeight)
         Dim ToPoint As New Point(Size.Width, mHeadingHeight)
-        e.Graphics.DrawLine(New System.Drawing.Pen(Color.Black), FromPoint, ToPoint)
+        e.Graphics.DrawLine(Pens.Black, FromPoint, ToPoint)
         MyBase.OnPaint(e)
     End Sub
 
@@ -163,7 +163,7 @@ Public Class TemplateItem
     ''' "Nom") sets Label1.Text to the row's Nom value. The property must accept a String.
     ''' </summary>
     Friend Sub BindingDataInitialization(ByVal DataItem As DataRowView)
-        For i As Integer = 0 To mDataBindingItemList.Count - 1
+        For i As Integer = 0 To DataBindingItemList.Count - 1
             Dim tp As Type = mDataBindingItemList.Item(i).BindingControl.GetType
             Dim pi As PropertyInfo = tp.GetProperty(mDataBindingItemList.Item(i).PropertyName)
             pi.SetValue(mDataBindingItemList.Item(i).BindingControl, _

@@ -565,7 +565,7 @@ Partial Public Class TemplateListBox
 
             If ctl.Controls.Count > 0 Then
                 For Each subctl As Control In Item.Controls
-                    PaintControlRecursive(g, r, e, subctl)
+                    PaintControlRecursive(g, New Rectangle(CtrlRect.Location, r.Size), e, subctl)
                 Next
             End If
         End If
@@ -761,7 +761,9 @@ Partial Public Class TemplateListBox
                     End If
                 End If
 
-                e.Graphics.FillRectangle(New SolidBrush(BackColor), r)
+                Using BackBrush As New SolidBrush(BackColor)
+                    e.Graphics.FillRectangle(BackBrush, r)
+                End Using
 
 
                 ' Without a template name, each row is drawn as the item's text only.
@@ -771,7 +773,7 @@ Partial Public Class TemplateListBox
                     ' The rule uses the row's bottom pixel, so it sits inside the row bounds.
                     sp = New Point(r.X, r.Bottom - 1)
                     ep = New Point(r.X + mTemplItem.Width, r.Bottom - 1)
-                    e.Graphics.DrawLine(New Pen(Color.Black), sp, ep)
+                    e.Graphics.DrawLine(Pens.Black, sp, ep)
 
                     ' draw the controls
                     mTemplItem.BackColor = BackColor
@@ -807,7 +809,9 @@ Partial Public Class TemplateListBox
                         ForeColor = SystemColors.HighlightText
                     End If
 
-                    e.Graphics.DrawString(Items(e.Index).ToString, Font, New SolidBrush(ForeColor), New PointF(e.Bounds.X, e.Bounds.Y))
+                    Using ForeBrush As New SolidBrush(ForeColor)
+                        e.Graphics.DrawString(Items(e.Index).ToString, Font, ForeBrush, New PointF(e.Bounds.X, e.Bounds.Y))
+                    End Using
                 End If
             End If
         End If
@@ -874,7 +878,9 @@ Partial Public Class TemplateListBox
 
                             CtrlRect = New Rectangle(r.X + ch.Bounds.X, r.Y + ch.Bounds.Y, ch.Width, ch.Height)
 
-                            PaintControl(ch, CreateGraphics, CtrlRect)
+                            Using g As Graphics = CreateGraphics
+                                PaintControl(ch, g, CtrlRect)
+                            End Using
                         End If
 
                         Exit Sub
@@ -933,7 +939,9 @@ Partial Public Class TemplateListBox
 
                             CtrlRect = New Rectangle(r.X + ch.Bounds.X, r.Y + ch.Bounds.Y, ch.Width, ch.Height)
 
-                            PaintControl(ch, CreateGraphics, CtrlRect)
+                            Using g As Graphics = CreateGraphics
+                                PaintControl(ch, g, CtrlRect)
+                            End Using
                         End If
 
                         ' The click fires on mouse up, and only for controls that are visible and
@@ -1009,9 +1017,9 @@ Partial Public Class TemplateListBox
                                 'check if this combination of index and controlname exists in our hashtable
                                 TooltipKey = ctl.Name & IdxItem.ToString
                                 If mTooltipTextList.ContainsKey(TooltipKey) Then
-                                    ' mTooltipDisplayed keeps the same text from being set again
-                                    ' on every mouse move.
-                                    If Not mTooltipDisplayed Then
+                                    ' The text is set only when none is shown or it differs, so
+                                    ' the same text is not set again on every mouse move.
+                                    If Not mTooltipDisplayed OrElse mTooltipCtrl.GetToolTip(Me) <> mTooltipTextList.Item(TooltipKey).ToString Then
                                         mTooltipCtrl.SetToolTip(Me, mTooltipTextList.Item(TooltipKey).ToString)
                                         mTooltipDisplayed = True
                                     End If
@@ -1020,7 +1028,7 @@ Partial Public Class TemplateListBox
                                     'for ANY ListBoxitem's control
                                     TooltipKey = ctl.Name & "-1"
                                     If mTooltipTextList.ContainsKey(TooltipKey) Then
-                                        If Not mTooltipDisplayed Then
+                                        If Not mTooltipDisplayed OrElse mTooltipCtrl.GetToolTip(Me) <> mTooltipTextList.Item(TooltipKey).ToString Then
                                             mTooltipCtrl.SetToolTip(Me, mTooltipTextList.Item(TooltipKey).ToString)
                                             mTooltipDisplayed = True
                                         End If
@@ -1113,16 +1121,16 @@ Partial Public Class TemplateListBox
                 Else
                     Return MyBase.ProcessCmdKey(msg, keyData)
                 End If
-            ' Enter clicks only a focused link or button. Space clicks only a focused check box,
-            ' radio button or button. Both then return False, so normal key processing continues.
+            ' In tab mode Enter clicks a focused link or button, Space a focused check box, radio
+            ' button or button. Both then return False, so normal key processing continues.
             Case Keys.Enter
-                If mTemplItem IsNot Nothing AndAlso mIndexCtrlFocused >= 0 AndAlso mIndexCtrlFocused < mTemplItem.Controls.Count Then
+                If mTabMode AndAlso mTemplItem IsNot Nothing AndAlso mIndexCtrlFocused >= 0 AndAlso mIndexCtrlFocused < mTemplItem.Controls.Count Then
                     If TypeOf mTemplItem.Controls(mIndexCtrlFocused) Is LinkLabel OrElse TypeOf mTemplItem.Controls(mIndexCtrlFocused) Is Button Then
                         PerformControlClick(mTemplItem.Controls(mIndexCtrlFocused))
                     End If
                 End If
             Case Keys.Space
-                If mTemplItem IsNot Nothing AndAlso mIndexCtrlFocused >= 0 AndAlso mIndexCtrlFocused < mTemplItem.Controls.Count Then
+                If mTabMode AndAlso mTemplItem IsNot Nothing AndAlso mIndexCtrlFocused >= 0 AndAlso mIndexCtrlFocused < mTemplItem.Controls.Count Then
                     If TypeOf mTemplItem.Controls(mIndexCtrlFocused) Is CheckBox OrElse TypeOf mTemplItem.Controls(mIndexCtrlFocused) Is RadioButton OrElse TypeOf mTemplItem.Controls(mIndexCtrlFocused) Is Button Then
                         PerformControlClick(mTemplItem.Controls(mIndexCtrlFocused))
                     End If

@@ -10,6 +10,15 @@ Public Class JobTests
             Assert.Equal("Name2 mail2@example.org", Seen(2))
             Assert.Empty(RowTemplate.Log)
         End Using
+
+        ' A template with no mappings is painted, its nested button at the panel's offset.
+        Using f As New Fixture("PanelTemplate")
+            f.List.ExpandAll()
+            Dim b As Bitmap = f.Snapshot()
+            Dim Nested As Point = f.At(0, 160, 52), Unmoved As Point = f.At(0, 60, 22)
+            Assert.NotEqual(SystemColors.Window.ToArgb, b.GetPixel(Nested.X, Nested.Y).ToArgb)
+            Assert.Equal(SystemColors.Window.ToArgb, b.GetPixel(Unmoved.X, Unmoved.Y).ToArgb)
+        End Using
     End Sub
 
     <Fact> Public Sub Job02_CustomBindingRaisesCustomDataInitialization()
@@ -152,6 +161,11 @@ Public Class JobTests
 
             Assert.True(f.Key(Keys.Tab Or Keys.Shift))
             Assert.True(f.Key(Keys.Tab Or Keys.Shift))
+            f.Key(Keys.Enter)
+            Assert.Equal("btnCall 0", RowTemplate.Log.Last)
+
+            ' Moving to another row ends tab mode, so Enter clicks nothing there.
+            f.List.SelectedIndex = 1
             f.Key(Keys.Enter)
             Assert.Equal("btnCall 0", RowTemplate.Log.Last)
         End Using

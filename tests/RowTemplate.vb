@@ -37,3 +37,19 @@ Public Class RowTemplate
     End Sub
 
 End Class
+
+''' <summary>
+''' A template with no mappings, whose button sits inside a panel.
+''' </summary>
+Public Class PanelTemplate
+    Inherits TemplateItem
+
+    Friend pnlCall As New Panel With {.Name = "pnlCall", .Location = New Point(100, 30), .Size = New Size(120, 50)}
+    Friend btnCall As New Button With {.Name = "btnCall", .Text = "Call", .Location = New Point(20, 10), .Size = New Size(80, 24)}
+
+    Public Sub New()
+        pnlCall.Controls.Add(btnCall)
+        Controls.Add(pnlCall)
+    End Sub
+
+End Class
