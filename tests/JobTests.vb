@@ -3,7 +3,7 @@
 ''' </summary>
 Public Class JobTests
 
-    <Fact> Public Sub Job01_AutomaticBindingFillsTheTemplateFromEachRow()
+    <Fact> Public Sub AutomaticBindingFillsTheTemplateFromEachRow()
         Using f As New Fixture
             Dim Seen = f.Painted(Function(t) t.lblName.Text & " " & t.lnkMail.Text)
             Assert.Equal("Name1 mail1@example.org", Seen(1))
@@ -21,7 +21,7 @@ Public Class JobTests
         End Using
     End Sub
 
-    <Fact> Public Sub Job02_CustomBindingRaisesCustomDataInitialization()
+    <Fact> Public Sub CustomBindingRaisesCustomDataInitialization()
         Using f As New Fixture
             f.List.BindingMode = TemplateListBox.BindingModeType.Custom
             f.Template.lblName.Text = ""
@@ -34,7 +34,7 @@ Public Class JobTests
         End Using
     End Sub
 
-    <Fact> Public Sub Job03_WithNoTemplateNameRowsAreDrawnAsText()
+    <Fact> Public Sub WithNoTemplateNameRowsAreDrawnAsText()
         Using f As New Fixture(Nothing, 0)
             f.List.Items.Add("plain row")
             f.Mouse("OnMouseMove", f.At(0, 5, 5))
@@ -49,7 +49,7 @@ Public Class JobTests
         End Using
     End Sub
 
-    <Fact> Public Sub Job04_OneRowExpandsAndCollapses()
+    <Fact> Public Sub OneRowExpandsAndCollapses()
         Using f As New Fixture
             Assert.False(f.List.GetItemExpanded(1))
             Assert.Equal(f.Template.HeadingHeight, f.List.GetItemRectangle(1).Height)
@@ -78,7 +78,7 @@ Public Class JobTests
         End Using
     End Sub
 
-    <Fact> Public Sub Job05_AllExpandableRowsExpandAndCollapseKeepingTheSelection()
+    <Fact> Public Sub AllExpandableRowsExpandAndCollapseKeepingTheSelection()
         Using f As New Fixture
             f.List.SetItemExpandable(1, False)
             f.List.SelectedIndex = 2
@@ -91,7 +91,7 @@ Public Class JobTests
         End Using
     End Sub
 
-    <Fact> Public Sub Job06_ExpandableIsTheDefaultWithExceptions()
+    <Fact> Public Sub ExpandableIsTheDefaultWithExceptions()
         Using f As New Fixture
             f.List.SetItemExpandable(1, False)
             Assert.Equal({True, False, True}, {f.List.GetItemExpandable(0), f.List.GetItemExpandable(1), f.List.GetItemExpandable(2)})
@@ -103,7 +103,7 @@ Public Class JobTests
         End Using
     End Sub
 
-    <Fact> Public Sub Job07_MouseTogglesTheIconPressesButtonsAndRunsHandlers()
+    <Fact> Public Sub MouseTogglesTheIconPressesButtonsAndRunsHandlers()
         Using f As New Fixture
             f.List.SelectedIndex = 1
             f.Click(f.At(1, 5, 5))
@@ -131,7 +131,7 @@ Public Class JobTests
         End Using
     End Sub
 
-    <Fact> Public Sub Job08_KeysExpandRowsAndTabThroughTheRowControls()
+    <Fact> Public Sub KeysExpandRowsAndTabThroughTheRowControls()
         Using f As New Fixture
             f.List.SelectedIndex = 0
             Assert.True(f.Key(Keys.Right))
@@ -171,7 +171,7 @@ Public Class JobTests
         End Using
     End Sub
 
-    <Fact> Public Sub Job09_TheTooltipFollowsTheHoveredControl()
+    <Fact> Public Sub TheTooltipFollowsTheHoveredControl()
         Using f As New Fixture
             f.List.TooltipCtrl = New ToolTip
             f.List.SetControlStaticTooltipText("btnCall", "Call")
@@ -191,7 +191,7 @@ Public Class JobTests
         End Using
     End Sub
 
-    <Fact> Public Sub Job10_ControlsAreHiddenOrDisabledInOneRow()
+    <Fact> Public Sub ControlsAreHiddenOrDisabledInOneRow()
         Using f As New Fixture
             f.List.SetControlVisible(1, "btnCall", False)
             f.List.SetControlEnabled(2, "btnCall", False)
@@ -214,7 +214,7 @@ Public Class JobTests
         End Using
     End Sub
 
-    <Fact> Public Sub Job11_TemplateItemPassesItsCallsToTheListAndDrawsItsHeading()
+    <Fact> Public Sub TemplateItemPassesItsCallsToTheListAndDrawsItsHeading()
         Using f As New Fixture
             Dim t As RowTemplate = f.Template
             Assert.Same(f.List, t.TemplateListBoxParent)
@@ -243,7 +243,7 @@ Public Class JobTests
         End Using
     End Sub
 
-    <Fact> Public Sub Job12_ResourcesAreReadByName()
+    <Fact> Public Sub ResourcesAreReadByName()
         Assert.Equal(New Size(12, 12), Ressources.ObtenirBitmap("Plus.bmp").Size)
         Assert.Equal(New Size(12, 12), Ressources.ObtenirBitmap("Moins.bmp").Size)
         Assert.Null(Ressources.ObtenirBitmap("Nothing.bmp"))
