@@ -169,8 +169,6 @@ Partial Public Class TemplateListBox
             Throw New System.ArgumentOutOfRangeException("Index", "The Index value: " & Index.ToString & " is out of range.")
         End If
 
-        Dim rlb As Rectangle
-
         If mItemExpandable = True Then
             If EstRoulable = True Then
                 mExpandableNonExpandableItems.Remove(Index)
@@ -195,8 +193,7 @@ Partial Public Class TemplateListBox
         End If
 
         ' Only the row is repainted for its icon. The row height is not measured again here.
-        rlb = GetItemRectangle(Index)
-        Invalidate(rlb)
+        Invalidate(GetItemRectangle(Index))
     End Sub
 
     Public Function GetItemExpanded(ByVal Index As Integer) As Boolean
@@ -489,9 +486,8 @@ Partial Public Class TemplateListBox
         a.Bottom > b.Top
     End Function
 
-    Private Sub PaintControlRecursive(ByVal g As Graphics, ByVal r As Rectangle, ByVal e As DrawItemEventArgs, ByVal Item As Control)
+    Private Sub PaintControlRecursive(ByVal g As Graphics, ByVal r As Rectangle, ByVal e As DrawItemEventArgs, ByVal ctl As Control)
         Dim CtrlRect As Rectangle
-        Dim ctl As Control = Item
 
         ' A hidden control is skipped together with all of its children.
         If GetControlVisible(e.Index, ctl.Name) Then
@@ -564,7 +560,7 @@ Partial Public Class TemplateListBox
             End If
 
             If ctl.Controls.Count > 0 Then
-                For Each subctl As Control In Item.Controls
+                For Each subctl As Control In ctl.Controls
                     PaintControlRecursive(g, New Rectangle(CtrlRect.Location, r.Size), e, subctl)
                 Next
             End If
@@ -572,10 +568,7 @@ Partial Public Class TemplateListBox
     End Sub
 
     Private Sub PaintItem(ByVal e As DrawItemEventArgs)
-        Dim g As Graphics = e.Graphics
-        Dim r As Rectangle = e.Bounds
-
-        PaintControlRecursive(g, r, e, mTemplItem)
+        PaintControlRecursive(e.Graphics, e.Bounds, e, mTemplItem)
     End Sub
 
     ''' <summary>
@@ -591,9 +584,7 @@ Partial Public Class TemplateListBox
 
         If TargetRect.Width <= 0 OrElse TargetRect.Height <= 0 Then Exit Sub
 
-        Dim Type As Type = Ctrl.GetType
-
-        Info = Type.GetMethod("OnPaint", Flags)
+        Info = Ctrl.GetType.GetMethod("OnPaint", Flags)
         Image = New Bitmap(TargetRect.Width, TargetRect.Height)
         Graph = Graphics.FromImage(Image)
 
@@ -682,8 +673,7 @@ Partial Public Class TemplateListBox
 
                 If Info IsNot Nothing Then
                     Info.Invoke(Ctrl, Args)
-                    Dim rlb As Rectangle = GetItemRectangle(mLastSelectedIndex)
-                    Invalidate(rlb)
+                    Invalidate(GetItemRectangle(mLastSelectedIndex))
                 End If
             End If
         End If
@@ -741,14 +731,12 @@ Partial Public Class TemplateListBox
     Protected Overrides Sub OnDrawItem(ByVal e As DrawItemEventArgs)
         If Items.Count > 0 Then
             Dim ForeColor, BackColor As Color
-            Dim g As Graphics
             Dim r As Rectangle
 
             ' background
             e.DrawBackground()
 
             If e.Index <> -1 Then
-                g = e.Graphics
                 r = e.Bounds
 
                 If (e.State And DrawItemState.Selected) = 0 Then
@@ -792,12 +780,10 @@ Partial Public Class TemplateListBox
 
 
                     If GetItemExpandable(e.Index) Then
-                        Dim itemExpanded As Boolean = GetItemExpanded(e.Index)
-
-                        If itemExpanded Then
-                            e.Graphics.DrawImage(CType(mImgMoins, Image), r.X, r.Y)
+                        If GetItemExpanded(e.Index) Then
+                            e.Graphics.DrawImage(mImgMoins, r.X, r.Y)
                         Else
-                            e.Graphics.DrawImage(CType(mImgPlus, Image), r.X, r.Y)
+                            e.Graphics.DrawImage(mImgPlus, r.X, r.Y)
                         End If
                     End If
 
@@ -1093,8 +1079,7 @@ Partial Public Class TemplateListBox
 
                         mTabMode = True
 
-                        Dim rlb As Rectangle = GetItemRectangle(SelectedIndex)
-                        Invalidate(rlb)
+                        Invalidate(GetItemRectangle(SelectedIndex))
 
                         Return True
                     Else
@@ -1110,8 +1095,7 @@ Partial Public Class TemplateListBox
 
                         mTabMode = True
 
-                        Dim rlb As Rectangle = GetItemRectangle(SelectedIndex)
-                        Invalidate(rlb)
+                        Invalidate(GetItemRectangle(SelectedIndex))
 
                         Return True
                     Else
@@ -1156,13 +1140,11 @@ Partial Public Class TemplateListBox
         If SelectedIndex <> -1 AndAlso mLastSelectedIndex <> SelectedIndex Then
             mTabMode = False
 
-            Dim rlb As Rectangle = GetItemRectangle(mLastSelectedIndex)
-            Invalidate(rlb)
+            Invalidate(GetItemRectangle(mLastSelectedIndex))
 
             mLastSelectedIndex = SelectedIndex
 
-            rlb = GetItemRectangle(mLastSelectedIndex)
-            Invalidate(rlb)
+            Invalidate(GetItemRectangle(mLastSelectedIndex))
         End If
 
         MyBase.OnSelectedIndexChanged(e)
