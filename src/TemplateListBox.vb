@@ -846,7 +846,7 @@ Partial Public Class TemplateListBox
         Dim r As Rectangle
         Dim CtrlRect As Rectangle
         Dim ch As Control
-        Dim rct As Control
+        Dim subctl As Control
 
         ' get the row rectangle
         r = GetItemRectangle(SelectedIndex)
@@ -874,8 +874,8 @@ Partial Public Class TemplateListBox
                 End If
 
                 If ch.Controls.Count > 0 Then
-                    For Each rct In ch.Controls
-                        ControlButtonDownCheck(rct, e)
+                    For Each subctl In ch.Controls
+                        ControlButtonDownCheck(subctl, e)
                     Next
                 End If
             Next
@@ -901,7 +901,7 @@ Partial Public Class TemplateListBox
         Dim r As Rectangle
         Dim CtrlRect As Rectangle
         Dim ch As Control
-        Dim rct As Control
+        Dim subctl As Control
 
         ' get the row rectangle
         r = GetItemRectangle(SelectedIndex)
@@ -938,8 +938,8 @@ Partial Public Class TemplateListBox
                 End If
 
                 If ch.Controls.Count > 0 Then
-                    For Each rct In ch.Controls
-                        ControlButtonUpCheck(rct, e)
+                    For Each subctl In ch.Controls
+                        ControlButtonUpCheck(subctl, e)
                     Next
                 End If
             Next
