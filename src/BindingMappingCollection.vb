@@ -10,8 +10,7 @@ Public Class BindingMappingCollection
     Public Shadows Sub Add(ByVal BindingControl As System.Windows.Forms.Control, _
                                             ByVal NomPropriete As String, _
                                             ByVal NomItemSource As String)
-        Dim t As New BindingMappingItem(BindingControl, NomPropriete, NomItemSource)
-        Add(t)
+        Add(New BindingMappingItem(BindingControl, NomPropriete, NomItemSource))
     End Sub
 
     Public Overridable Shadows Sub Add(ByVal NewBindingMappingItem As BindingMappingItem)

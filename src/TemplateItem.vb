@@ -115,8 +115,7 @@ Public Class TemplateItem
                 End If
                 Return fi.GetValue(obj).ToString
             End If
-            Dim oResult As Object = pi.GetValue(obj, Nothing)
-            Return oResult.ToString
+            Return pi.GetValue(obj, Nothing).ToString
 
         Catch ex As System.Exception
             Return ex.Message
